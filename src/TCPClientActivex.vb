@@ -88,8 +88,8 @@ Public Class TCPClientActivex
 
     Public Sub StartListening()
         ' A new Host picks up the current Port, and WithEvents moves the event handlers to it.
-        ' Buffer sizes and NoDelay set earlier stayed on the replaced instance.
-        Host = New TCPCam.Host(PictureBox1, Port)
+        ' Buffer sizes and NoDelay set earlier are handed on from the replaced instance.
+        Host = New TCPCam.Host(PictureBox1, Port) With {.SendBufferSize = Host.SendBufferSize, .ReceiveBufferSize = Host.ReceiveBufferSize, .NoDelay = Host.NoDelay}
         Host.StartConnection()
     End Sub
 
