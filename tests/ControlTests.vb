@@ -1,11 +1,15 @@
 ' Drives TCPClientActivex as a hosting program does: in a shown Form, over 127.0.0.1.
 Public Class ControlTests
+    Implements IDisposable
 
-    Private Shared Function Shown(ByVal Port As Integer, ByVal Size As Size) As TCPClientActivex
+    Private ReadOnly Controls As New List(Of TCPClientActivex)
+
+    Private Function Shown(ByVal Port As Integer, ByVal Size As Size) As TCPClientActivex
         Dim Control As New TCPClientActivex With {.Port = Port, .Size = Size}
         Dim Window As New Form
         Window.Controls.Add(Control)
         Window.Show()
+        Controls.Add(Control)
         Return Control
     End Function
 
@@ -18,7 +22,7 @@ Public Class ControlTests
         Return Condition()
     End Function
 
-    Private Shared Sub Close(ByVal ParamArray Controls As TCPClientActivex())
+    Public Sub Dispose() Implements IDisposable.Dispose
         For Each Control As TCPClientActivex In Controls
             Control.StopCamera()
             Control.Disconnect()
@@ -37,7 +41,6 @@ Public Class ControlTests
         Assert.Equal(New Size(200, 150), Camera.GetImage().Size)
         Camera.StopCamera()
         Assert.False(Camera.isCameraOn)
-        Close(Camera)
     End Sub
 
     <Fact>
@@ -52,7 +55,6 @@ Public Class ControlTests
             Application.DoEvents()
         Loop
         Assert.InRange(Frames.Count, 2, 6)
-        Close(Camera)
     End Sub
 
     <Fact>
@@ -69,7 +71,6 @@ Public Class ControlTests
         Closer.Start()
         Camera.CameraSettings()
         Assert.IsType(Of PropertyGrid)(Settings)
-        Close(Camera)
     End Sub
 
     <Fact>
@@ -85,7 +86,6 @@ Public Class ControlTests
         Assert.True(WaitFor(Function() Receiver.GetImage() IsNot Nothing AndAlso Draws > 1))
         Assert.Equal(1, Connections)
         Assert.Equal(New Size(160, 120), Receiver.GetImage().Size)
-        Close(Receiver, Sender)
     End Sub
 
     <Fact>
@@ -107,7 +107,6 @@ Public Class ControlTests
         Sender.Connect("127.0.0.1")
         Assert.True(WaitFor(Function() Events.Count = 6))
         Assert.Equal({"Connected", "OnConnection", "Disconnected", "LostConnection", "Connected", "OnConnection"}, Events)
-        Close(Receiver, Sender)
     End Sub
 
     <Fact>
@@ -126,7 +125,6 @@ Public Class ControlTests
         Assert.True(WaitFor(Function() Drops = 1))
         Assert.False(Sender.isConnected)
         Assert.ThrowsAny(Of Net.Sockets.SocketException)(Sub() Sender.Connect("127.0.0.1"))
-        Close(Receiver, Sender)
     End Sub
 
 End Class
