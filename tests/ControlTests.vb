@@ -70,13 +70,14 @@ Public Class ControlTests
                                 End Sub
         Closer.Start()
         Camera.CameraSettings()
+        Closer.Stop()
         Assert.IsType(Of PropertyGrid)(Settings)
     End Sub
 
     <Fact>
     Public Sub ListeningControlShowsAndDrawsTheSendersFrames()
-        Dim Receiver As TCPClientActivex = Shown(2036, New Size(320, 240))
-        Dim Sender As TCPClientActivex = Shown(2036, New Size(160, 120))
+        Dim Receiver As TCPClientActivex = Shown(2034, New Size(320, 240))
+        Dim Sender As TCPClientActivex = Shown(2034, New Size(160, 120))
         Dim Connections, Draws As Integer
         AddHandler Receiver.OnConnection, Sub() Connections += 1
         AddHandler Receiver.OnFrameDraw, Sub(e) If Receiver.GetImage() IsNot Nothing Then Draws += 1
@@ -90,8 +91,8 @@ Public Class ControlTests
 
     <Fact>
     Public Sub ConnectAndDisconnectRaiseTheirEventsOnBothSidesAndTheNextConnectIsTaken()
-        Dim Receiver As TCPClientActivex = Shown(2037, New Size(200, 150))
-        Dim Sender As TCPClientActivex = Shown(2037, New Size(200, 150))
+        Dim Receiver As TCPClientActivex = Shown(2035, New Size(200, 150))
+        Dim Sender As TCPClientActivex = Shown(2035, New Size(200, 150))
         Dim Events As New List(Of String)
         AddHandler Sender.Connected, Sub() Events.Add("Connected")
         AddHandler Sender.Disconnected, Sub() Events.Add("Disconnected")
@@ -111,8 +112,8 @@ Public Class ControlTests
 
     <Fact>
     Public Sub StopListeningDropsTheSenderAndRefusesTheNextConnect()
-        Dim Receiver As TCPClientActivex = Shown(2038, New Size(200, 150))
-        Dim Sender As TCPClientActivex = Shown(2038, New Size(200, 150))
+        Dim Receiver As TCPClientActivex = Shown(2036, New Size(200, 150))
+        Dim Sender As TCPClientActivex = Shown(2036, New Size(200, 150))
         Dim Connections, Drops As Integer
         AddHandler Receiver.OnConnection, Sub() Connections += 1
         AddHandler Sender.Disconnected, Sub() Drops += 1
