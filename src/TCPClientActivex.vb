@@ -88,7 +88,9 @@ Public Class TCPClientActivex
 
     Public Sub StartListening()
         ' A new Host picks up the current Port, and WithEvents moves the event handlers to it.
-        ' Buffer sizes and NoDelay set earlier are handed on from the replaced instance.
+        ' Buffer sizes and NoDelay set earlier are handed on from the replaced instance, which
+        ' stops listening first.
+        StopListening()
         Host = New TCPCam.Host(PictureBox1, Port) With {.SendBufferSize = Host.SendBufferSize, .ReceiveBufferSize = Host.ReceiveBufferSize, .NoDelay = Host.NoDelay}
         Host.StartConnection()
     End Sub

@@ -81,12 +81,17 @@ Public Class ControlTests
         Dim Connections, Draws As Integer
         AddHandler Receiver.OnConnection, Sub() Connections += 1
         AddHandler Receiver.OnFrameDraw, Sub(e) If Receiver.GetImage() IsNot Nothing Then Draws += 1
+        Receiver.NoDelay = True
         Receiver.StartListening()
         Sender.Connect("127.0.0.1")
         Sender.StartCamera()
         Assert.True(WaitFor(Function() Receiver.GetImage() IsNot Nothing AndAlso Draws > 1))
         Assert.Equal(1, Connections)
         Assert.Equal(New Size(160, 120), Receiver.GetImage().Size)
+        ' The accepted socket keeps the NoDelay that was set before StartListening.
+        Dim Hidden As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        Dim Host As Object = GetType(TCPClientActivex).GetProperty("Host", Hidden).GetValue(Receiver)
+        Assert.True(GetType(TCPCam.Host).GetField("Connection", Hidden).GetValue(Host).NoDelay)
     End Sub
 
     <Fact>
